@@ -40,7 +40,7 @@ Public Class AdventureWorksLT_DataEntities
     '''<summary>
     '''Initialize a new AdventureWorksLT_DataEntities object.
     '''</summary>
-    Public Sub New(ByVal connection As System.Data.EntityClient.EntityConnection)
+    Public Sub New(ByVal connection As System.Data.Entity.Core.EntityClient.EntityConnection)
         MyBase.New(connection, ContainerName)
         Me.Initialize()
     End Sub

@@ -1,0 +1,46 @@
+Imports System.IO
+Imports System.Runtime.Serialization
+
+Public Class SerializationTests
+
+    Friend Shared Function RoundTrip(Of T)(ByVal graph As T) As T
+        ' Linked entities refer to each other, so references are preserved.
+        Dim serializer As New DataContractSerializer(GetType(T), Nothing, Integer.MaxValue, False, True, Nothing)
+        Using stream As New MemoryStream()
+            serializer.WriteObject(stream, graph)
+            stream.Position = 0
+            Return DirectCast(serializer.ReadObject(stream), T)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub TrackedGraphSurvivesWithStateOriginalsAndCollectionRecords()
+        Dim customer As New Customer() With {.CustomerID = 1, .FirstName = "Ann"}
+        Dim kept As New CustomerAddress() With {.Customer = customer, .AddressID = 2}
+        Dim removed As New CustomerAddress() With {.Customer = customer, .AddressID = 3}
+        Dim order As New SalesOrderHeader() With {.SalesOrderID = 4, .Customer = customer}
+        For Each entity As IObjectWithChangeTracker In {customer, kept, removed, order}
+            entity.MarkAsUnchanged()
+        Next
+        customer.FirstName = "Anna"
+        customer.CustomerAddresses.Remove(removed)
+        order.CustomerID = 9
+
+        Dim copy As Customer = RoundTrip(customer)
+
+        Assert.Equal("Anna", copy.FirstName)
+        Assert.Equal(ObjectState.Modified, copy.ChangeTracker.State)
+        Assert.True(copy.ChangeTracker.ChangeTrackingEnabled)
+        Dim copyOfRemoved = DirectCast(copy.ChangeTracker.ObjectsRemovedFromCollectionProperties("CustomerAddresses").Single(), CustomerAddress)
+        Assert.Equal(3, copyOfRemoved.AddressID)
+        Assert.Equal(ObjectState.Deleted, copyOfRemoved.ChangeTracker.State)
+        Dim copyOfKept As CustomerAddress = copy.CustomerAddresses.Single()
+        Assert.Same(copy, copyOfKept.Customer)
+        Assert.True(copyOfKept.ChangeTracker.ChangeTrackingEnabled)
+        Dim copyOfOrder As SalesOrderHeader = DirectCast(copyOfKept.Customer.ChangeTracker.ObjectsRemovedFromCollectionProperties("SalesOrderHeaders").Single(), SalesOrderHeader)
+        Assert.Equal(1, copyOfOrder.ChangeTracker.OriginalValues("CustomerID"))
+        Assert.Same(copy, copyOfOrder.ChangeTracker.OriginalValues("Customer"))
+        Assert.Throws(Of InvalidOperationException)(Sub() copy.CustomerID = 5)
+    End Sub
+
+End Class
