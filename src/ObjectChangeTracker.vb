@@ -11,21 +11,40 @@ Public Class ObjectChangeTracker
 
     Public Event ObjectStateChanging As EventHandler(Of ObjectStateChangingEventArgs)
 
-    <DataMember()>
+    ''' <summary>
+    ''' A tracker read from a stream keeps the state it arrived with while its entity's other members
+    ''' are read, until the entity turns tracking on.
+    ''' </summary>
     Public Property State() As ObjectState
         Get
             Return _objectState
         End Get
         Set(ByVal value As ObjectState)
-            If _objectState <> value Then
+            If _objectState <> value AndAlso Not _isDeserializing Then
                 RaiseEvent ObjectStateChanging(Me, New ObjectStateChangingEventArgs() With {.NewState = value})
                 _objectState = value
             End If
         End Set
     End Property
+    <DataMember(Name:="State")>
     Private _objectState As ObjectState = ObjectState.Added
+    Private _isDeserializing As Boolean
+
+    <OnDeserializing()>
+    Private Sub OnDeserializingMethod(ByVal context As StreamingContext)
+        _isDeserializing = True
+    End Sub
 
     Public Property ChangeTrackingEnabled() As Boolean
+        Get
+            Return _changeTrackingEnabled
+        End Get
+        Set(ByVal value As Boolean)
+            _changeTrackingEnabled = value
+            _isDeserializing = False
+        End Set
+    End Property
+    Private _changeTrackingEnabled As Boolean
 
     <DataMember()>
     Public Property OriginalValues() As OriginalValuesDictionary

@@ -43,4 +43,17 @@ Public Class SerializationTests
         Assert.Throws(Of InvalidOperationException)(Sub() copy.CustomerID = 5)
     End Sub
 
+    <Fact>
+    Public Sub UnchangedEntityArrivesUnchanged()
+        Dim address As New Address() With {.AddressID = 1, .City = "Oslo"}
+        address.MarkAsUnchanged()
+
+        Dim copy As Address = RoundTrip(address)
+
+        Assert.Equal("Oslo", copy.City)
+        Assert.Equal(ObjectState.Unchanged, copy.ChangeTracker.State)
+        copy.City = "Bergen"
+        Assert.Equal(ObjectState.Modified, copy.ChangeTracker.State)
+    End Sub
+
 End Class
