@@ -4,7 +4,7 @@ Imports System.Runtime.Serialization
 ''' <summary>
 ''' No comment wanted here.
 ''' </summary>
-<DataContract(IsReference:=False)>
+<DataContract(IsReference:=True)>
 <KnownType(GetType(SalesOrderHeader))>
 <KnownType(GetType(CustomerAddress))>
 Public Class Address

@@ -5,7 +5,7 @@ Imports System.Runtime.Serialization
 ''' A customer with its address links and its sales orders. Removing a tracked link deletes it,
 ''' and deleting the customer deletes its links.
 ''' </summary>
-<DataContract(IsReference:=False)>
+<DataContract(IsReference:=True)>
 <KnownType(GetType(CustomerAddress))>
 <KnownType(GetType(SalesOrderHeader))>
 Public Class Customer

@@ -6,7 +6,7 @@ Imports System.Runtime.Serialization
 '''<summary>
 ''' No Metadata Documentation available.
 '''</summary>
-<DataContract(IsReference:=False),  _
+<DataContract(IsReference:=True),  _
  KnownType(GetType(Customer)),  _
  KnownType(GetType(Address))>  _
 Public Class CustomerAddress

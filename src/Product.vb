@@ -5,7 +5,7 @@ Imports System.Runtime.Serialization
 ''' A product of a category. ProductCategory and ProductCategoryID are kept in step from either
 ''' side, and the category's Products collection follows.
 ''' </summary>
-<DataContract(IsReference:=False)>
+<DataContract(IsReference:=True)>
 <KnownType(GetType(ProductCategory))>
 Public Class Product
     Implements IObjectWithChangeTracker, INotifyPropertyChanged

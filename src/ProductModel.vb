@@ -6,7 +6,7 @@ Imports System.Runtime.Serialization
 ''' removed from the collection while tracked are marked deleted.
 ''' </summary>
 <KnownType(GetType(ProductModelProductDescription))>
-<DataContract(IsReference:=False)>
+<DataContract(IsReference:=True)>
 Public Class ProductModel
     Implements IObjectWithChangeTracker, INotifyPropertyChanged
 

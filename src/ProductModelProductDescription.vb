@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Runtime.Serialization
 
-<DataContract(IsReference:=False),
+<DataContract(IsReference:=True),
  KnownType(GetType(ProductModel)),
  KnownType(GetType(ProductDescription))>
 Public Class ProductModelProductDescription

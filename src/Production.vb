@@ -10,7 +10,7 @@ Imports System.Runtime.Serialization
 ''' keep these three in step from either side.
 ''' </summary>
 <KnownType(GetType(ProductCategory))>
-<DataContract(IsReference:=False)>
+<DataContract(IsReference:=True)>
 <KnownType(GetType(Product))>
 Public Class ProductCategory
     Implements IObjectWithChangeTracker, INotifyPropertyChanged
@@ -440,7 +440,7 @@ End Class
 ''' this object's state changes, and items removed from the collection are marked deleted.
 ''' </summary>
 <KnownType(GetType(ProductModelProductDescription))>
-<DataContract(IsReference:=False)>
+<DataContract(IsReference:=True)>
 Public Class ProductDescription
     Implements IObjectWithChangeTracker, INotifyPropertyChanged
 

@@ -5,7 +5,7 @@ Imports System.Runtime.Serialization
 ''' A line of a sales order. SalesOrderID is both part of the key and the order's key, so the line
 ''' follows its order's deletion.
 '''</summary>
-<DataContract(IsReference:=False),  _
+<DataContract(IsReference:=True),  _
  KnownType(GetType(SalesOrderHeader))>  _
 Public Class SalesOrderDetail
     Implements IObjectWithChangeTracker, INotifyPropertyChanged

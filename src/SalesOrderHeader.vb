@@ -12,7 +12,7 @@ Imports System.Runtime.Serialization
 ''' The graph is serialized as a tree, not with shared references. The KnownType entries let the
 ''' linked address, customer and order-line types deserialize through the navigation properties.
 ''' </summary>
-<DataContract(IsReference:=False)>
+<DataContract(IsReference:=True)>
 <KnownType(GetType(Address))>
 <KnownType(GetType(SalesOrderDetail))>
 <KnownType(GetType(Customer))>

@@ -4,8 +4,7 @@ Imports System.Runtime.Serialization
 Public Class SerializationTests
 
     Friend Shared Function RoundTrip(Of T)(ByVal graph As T) As T
-        ' Linked entities refer to each other, so references are preserved.
-        Dim serializer As New DataContractSerializer(GetType(T), Nothing, Integer.MaxValue, False, True, Nothing)
+        Dim serializer As New DataContractSerializer(GetType(T))
         Using stream As New MemoryStream()
             serializer.WriteObject(stream, graph)
             stream.Position = 0
@@ -41,6 +40,19 @@ Public Class SerializationTests
         Assert.Equal(1, copyOfOrder.ChangeTracker.OriginalValues("CustomerID"))
         Assert.Same(copy, copyOfOrder.ChangeTracker.OriginalValues("Customer"))
         Assert.Throws(Of InvalidOperationException)(Sub() copy.CustomerID = 5)
+    End Sub
+
+    <Fact>
+    Public Sub CategoryWithParentAndChildSurvives()
+        Dim parent As New ProductCategory() With {.ProductCategoryID = 1}
+        Dim category As New ProductCategory() With {.ProductCategoryID = 2, .ProductCategory2 = parent}
+        category.ProductCategory1.Add(New ProductCategory() With {.ProductCategoryID = 3})
+
+        Dim copy As ProductCategory = RoundTrip(category)
+
+        Assert.Same(copy, copy.ProductCategory2.ProductCategory1.Single())
+        Assert.Same(copy, copy.ProductCategory1.Single().ProductCategory2)
+        Assert.Equal(2, copy.ProductCategory1.Single().ParentProductCategoryID)
     End Sub
 
     <Fact>
