@@ -1,9 +1,6 @@
 Imports System.ComponentModel
 Imports System.Runtime.Serialization
 
-''' <summary>
-''' No comment wanted here.
-''' </summary>
 <DataContract(IsReference:=True)>
 <KnownType(GetType(SalesOrderHeader))>
 <KnownType(GetType(CustomerAddress))>
@@ -142,9 +139,6 @@ Public Class Address
 
 #Region "Navigation Properties"
 
-    ''' <summary>
-    ''' No comment wanted here.
-    ''' </summary>
     <DataMember()> _
     Public Property CustomerAddresses() As TrackableCollection(Of CustomerAddress)
         Get
