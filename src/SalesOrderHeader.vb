@@ -9,8 +9,9 @@ Imports System.ComponentModel
 Imports System.Runtime.Serialization
 
 ''' <summary>
-''' The graph is serialized as a tree, not with shared references. The KnownType entries let the
-''' linked address, customer and order-line types deserialize through the navigation properties.
+''' The graph is serialized with shared references, so its links may form cycles. The KnownType
+''' entries let the linked address, customer and order-line types deserialize through the
+''' navigation properties.
 ''' </summary>
 <DataContract(IsReference:=True)>
 <KnownType(GetType(Address))>
