@@ -283,9 +283,9 @@ Public Class ProductCategory
             previousValue.ProductCategory1.Remove(Me)
         End If
 
-        'If Entity Refence is not null, synchronize foreign key and add current instance to new ProductCategory1
+        'If Entity Reference is not null, synchronize foreign key and add current instance to new ProductCategory1
         If ProductCategory2 IsNot Nothing Then
-            'If Entity Reference does not contain the current instance, add themt
+            'If Entity Reference does not contain the current instance, add it
             If Not ProductCategory2.ProductCategory1.Contains(Me) Then
                 ProductCategory2.ProductCategory1.Add(Me)
             End If
